@@ -224,7 +224,7 @@ Public Class ucDownloader
 
         SettingsSerialised = SettingsSerialised.Remove(SettingsSerialised.LastIndexOf(",")) ' Remove the last comma.
 
-        My.Settings.DownloaderFormats = SettingsSerialised
+        My.Settings.DownloadFormats = SettingsSerialised
         My.Settings.Save()
 
     End Sub
@@ -254,7 +254,7 @@ Public Class ucDownloader
 
         SettingsSerialised = SettingsSerialised.Remove(SettingsSerialised.LastIndexOf(",")) ' Remove the last comma.
 
-        My.Settings.DownloaderMP4 = SettingsSerialised
+        My.Settings.DownloadMP4 = SettingsSerialised
         My.Settings.Save()
     End Sub
 
@@ -279,7 +279,7 @@ Public Class ucDownloader
 
         SettingsSerialised = SettingsSerialised.Remove(SettingsSerialised.LastIndexOf(",")) ' Remove the last comma.
 
-        My.Settings.DownloaderCaptions = SettingsSerialised
+        My.Settings.DownloadCaptions = SettingsSerialised
         My.Settings.Save()
     End Sub
 

@@ -27,7 +27,7 @@ Public Class winSettings
 
     Private Sub buttonFolder_Click(sender As Object, e As RoutedEventArgs) Handles buttonFolder.Click
 
-        Using frmFolderDialog As New Windows.Forms.FolderBrowserDialog
+        Using frmFolderDialog As New Forms.FolderBrowserDialog
             frmFolderDialog.RootFolder = Environment.SpecialFolder.Desktop
             frmFolderDialog.ShowNewFolderButton = True
             ' The My Videos fallback replaces the in-memory folder even on cancel, but settings
@@ -35,11 +35,11 @@ Public Class winSettings
             If IO.Directory.Exists(DownloaderFolder) = False Then DownloaderFolder = Environment.GetFolderPath(Environment.SpecialFolder.MyVideos)
             frmFolderDialog.SelectedPath = DownloaderFolder
             ' Cancel leaves the displayed path and saved settings unchanged.
-            If frmFolderDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then DownloaderFolder = frmFolderDialog.SelectedPath Else Exit Sub
+            If frmFolderDialog.ShowDialog() = Forms.DialogResult.OK Then DownloaderFolder = frmFolderDialog.SelectedPath Else Exit Sub
         End Using
 
         textblockFolder.Text = $"{DownloaderFolder}{IO.Path.DirectorySeparatorChar}"
-        My.Settings.DownloaderFolder = DownloaderFolder
+        My.Settings.DownloadFolder = DownloaderFolder
         My.Settings.Save()
 
     End Sub
@@ -60,7 +60,7 @@ Public Class winSettings
                 textblockTemplate.Visibility = Visibility.Visible
                 textboxTemplate.Visibility = Visibility.Hidden
 
-                My.Settings.DownloaderTemplate = DownloaderTemplate
+                My.Settings.DownloadTemplate = DownloaderTemplate
                 My.Settings.Save()
 
             Case = Visibility.Hidden
@@ -84,7 +84,7 @@ Public Class winSettings
             textblockTemplate.Visibility = Visibility.Visible
             textboxTemplate.Visibility = Visibility.Hidden
 
-            My.Settings.DownloaderTemplate = DownloaderTemplate
+            My.Settings.DownloadTemplate = DownloaderTemplate
             My.Settings.Save()
 
         End If
