@@ -25,7 +25,7 @@ Public Class MainWindow
         settingsWindow.Top = Top + 64
         settingsWindow.Left = Left + 8
         settingsWindow.Owner = GetWindow(Me)
-        ' The settings window opens fully transparent.
+        ' The settings window opens fully transparent and fades itself in as it loads.
         settingsWindow.Opacity = 0
         ' Modal: this call blocks until the settings window closes, and setting the owner keeps
         ' the dialog above this window.
@@ -85,7 +85,7 @@ Public Class MainWindow
         Dim rc As Integer = 0
         ' Row and column pairs, one pair per slot, read at rc and rc + 1. Rows 1 and 3 and column
         ' 1 are the 8-pixel gaps. Twelve entries cover six slots, so more slots need more pairs.
-        Dim icol() As Integer = {0, 0, 0, 3, 2, 0, 2, 2, 4, 0, 4, 2}
+        Dim icol() As Integer = {0, 0, 0, 2, 2, 0, 2, 2, 4, 0, 4, 2}
 
         For i As Integer = 0 To Downloader.Length - 1
 
