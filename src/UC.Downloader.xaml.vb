@@ -218,13 +218,15 @@ Public Class UC_Downloader
             Process.StartInfo.StandardOutputEncoding = Encoding.UTF8
             Process.StartInfo.StandardErrorEncoding = Encoding.UTF8
             Process.Start()
-            ' Standard output is read to the end before WaitForExit, so the child is not blocked
-            ' on a full output pipe while this thread waits. On a nonzero exit code the result
-            ' becomes the error text, which the completed handler shows.
+            ' Standard error is read in the background while standard output is read to the end
+            ' before WaitForExit, so the child is not blocked on a full pipe while this thread
+            ' waits. On a nonzero exit code the result becomes the error text, which the completed
+            ' handler shows.
+            Dim ErrorText As Task(Of String) = Process.StandardError.ReadToEndAsync()
             e.Result = Process.StandardOutput.ReadToEnd()
             Process.WaitForExit()
             DownloaderError = Process.ExitCode <> 0
-            If DownloaderError = True Then e.Result = Process.StandardError.ReadToEnd()
+            If DownloaderError = True Then e.Result = ErrorText.Result
         End Using
     End Sub
     Private Sub DLP_SCAN_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles DLP_SCAN.RunWorkerCompleted
@@ -513,6 +515,9 @@ Public Class UC_Downloader
                     End If
                     Task.Delay(100).Wait()
                 End While
+                ' Waits until both output readers have handled their last lines, so none are lost
+                ' or arrive after completion.
+                Process.WaitForExit()
                 ' A new delegate for the same method and target equals the one added, so these
                 ' removals detach the handlers.
                 RemoveHandler Process.OutputDataReceived, New DataReceivedEventHandler(AddressOf procDataReceived)
@@ -522,60 +527,66 @@ Public Class UC_Downloader
             End Using
         Catch ex As Exception
             MessageBox.Show(ex.Message.ToString())
+            ' Thrown on, so the completed handler reports the worker error and not a success.
+            Throw
         End Try
     End Sub
     Private Sub procDataReceived(ByVal sendingProcess As Object, ByVal outLine As DataReceivedEventArgs)
-        ' A null Data marks the end of a stream. Empty lines carry nothing to log.
-        If String.IsNullOrEmpty(outLine.Data) Then Exit Sub
-        If outLine.Data.StartsWith("Deleting original file") Then Exit Sub
-        Select Case DownloadingSection
-            Case DownloadingSections.StartVideoAudioCaptions
-                ' In a single-line If, every statement after Then joined by colons belongs to the
-                ' If, so the stage change and Exit Sub happen only on a "[SubtitlesConvertor]"
-                ' line.
-                If outLine.Data.StartsWith("[SubtitlesConvertor]") Then DownloaderLog.AppendLine($"{outLine.Data}") : DownloadingSection = DownloadingSections.StartVideoAudio : Exit Sub
-            Case DownloadingSections.StartAudioCaptions
-                If outLine.Data.StartsWith("[SubtitlesConvertor]") Then DownloaderLog.AppendLine($"{outLine.Data}") : DownloadingSection = DownloadingSections.StartAudio : Exit Sub
-        End Select
-        If outLine.Data.StartsWith("[Merger]") Then
-            DownloadingSection = DownloadingSections.Merge
-            ' Reports from the output reader threads are raised as ProgressChanged on the UI
-            ' thread, where RunWorkerAsync was called.
-            If DLP_DOWNLOAD IsNot Nothing Then DLP_DOWNLOAD.ReportProgress(100)
-            DownloaderLog.AppendLine($"{outLine.Data}")
-        ElseIf outLine.Data.StartsWith("[download] Destination:") Then
-            ' Each Destination line advances the stage: StartVideoAudio to Video to Audio to
-            ' Merge, or StartAudio to Audio to Merge. The caption sections have no case here, so
-            ' caption file lines leave the stage unchanged until the convertor line arrives.
+        ' The output and error readers call this on separate threads, so one line is handled at a
+        ' time under the log's lock.
+        SyncLock DownloaderLog
+            ' A null Data marks the end of a stream. Empty lines carry nothing to log.
+            If String.IsNullOrEmpty(outLine.Data) Then Exit Sub
+            If outLine.Data.StartsWith("Deleting original file") Then Exit Sub
             Select Case DownloadingSection
-                Case DownloadingSections.StartVideoAudio : DownloadingSection = DownloadingSections.Video
-                Case DownloadingSections.StartAudio : DownloadingSection = DownloadingSections.Audio
-                Case DownloadingSections.Video : DownloadingSection = DownloadingSections.Audio
-                Case DownloadingSections.Audio : DownloadingSection = DownloadingSections.Merge
+                Case DownloadingSections.StartVideoAudioCaptions
+                    ' In a single-line If, every statement after Then joined by colons belongs to the
+                    ' If, so the stage change and Exit Sub happen only on a "[SubtitlesConvertor]"
+                    ' line.
+                    If outLine.Data.StartsWith("[SubtitlesConvertor]") Then DownloaderLog.AppendLine($"{outLine.Data}") : DownloadingSection = DownloadingSections.StartVideoAudio : Exit Sub
+                Case DownloadingSections.StartAudioCaptions
+                    If outLine.Data.StartsWith("[SubtitlesConvertor]") Then DownloaderLog.AppendLine($"{outLine.Data}") : DownloadingSection = DownloadingSections.StartAudio : Exit Sub
             End Select
-            DownloaderLog.AppendLine($"{outLine.Data}")
-        Else
-            RX = RX_PERCENT.Match(outLine.Data)
-            If RX.Success Then
-                ' CInt rounds halves to even, so "45.3%" gives 45 and "12.5%" gives 12. The value
-                ' is clamped to 0 to 100 below.
-                ProgressInfo.Percentage = CInt(RX.Value.Replace("%", String.Empty))
-                If ProgressInfo.Percentage < 0 Then ProgressInfo.Percentage = 0
-                If ProgressInfo.Percentage > 100 Then ProgressInfo.Percentage = 100
-                RX = RX_RATE.Match(outLine.Data)
-                ' Drops the last four characters of the match, so "1.25MiB/s" becomes "1.25M" and
-                ' "512.00KiB/s" becomes "512.00K". Rates in other units or with more than three
-                ' integer digits do not match, and the last shown rate stays.
-                If RX.Success Then ProgressInfo.Rate = RX.Value.Substring(0, RX.Value.Length - 4)
-                RX = RX_ETA.Match(outLine.Data)
-                ' Keeps the time text only, for example "00:05" from "ETA 00:05".
-                If RX.Success Then ProgressInfo.ETA = RX.Value.Replace("ETA", String.Empty).Trim
-                If DLP_DOWNLOAD IsNot Nothing Then DLP_DOWNLOAD.ReportProgress(ProgressInfo.Percentage)
-            Else
-                ' Only lines without a percentage are logged, so the log holds no progress lines.
+            If outLine.Data.StartsWith("[Merger]") Then
+                DownloadingSection = DownloadingSections.Merge
+                ' Reports from the output reader threads are raised as ProgressChanged on the UI
+                ' thread, where RunWorkerAsync was called.
+                If DLP_DOWNLOAD IsNot Nothing Then DLP_DOWNLOAD.ReportProgress(100)
                 DownloaderLog.AppendLine($"{outLine.Data}")
+            ElseIf outLine.Data.StartsWith("[download] Destination:") Then
+                ' Each Destination line advances the stage: StartVideoAudio to Video to Audio to
+                ' Merge, or StartAudio to Audio to Merge. The caption sections have no case here, so
+                ' caption file lines leave the stage unchanged until the convertor line arrives.
+                Select Case DownloadingSection
+                    Case DownloadingSections.StartVideoAudio : DownloadingSection = DownloadingSections.Video
+                    Case DownloadingSections.StartAudio : DownloadingSection = DownloadingSections.Audio
+                    Case DownloadingSections.Video : DownloadingSection = DownloadingSections.Audio
+                    Case DownloadingSections.Audio : DownloadingSection = DownloadingSections.Merge
+                End Select
+                DownloaderLog.AppendLine($"{outLine.Data}")
+            Else
+                RX = RX_PERCENT.Match(outLine.Data)
+                If RX.Success Then
+                    ' CInt rounds halves to even, so "45.3%" gives 45 and "12.5%" gives 12. The value
+                    ' is clamped to 0 to 100 below.
+                    ProgressInfo.Percentage = CInt(RX.Value.Replace("%", String.Empty))
+                    If ProgressInfo.Percentage < 0 Then ProgressInfo.Percentage = 0
+                    If ProgressInfo.Percentage > 100 Then ProgressInfo.Percentage = 100
+                    RX = RX_RATE.Match(outLine.Data)
+                    ' Drops the last four characters of the match, so "1.25MiB/s" becomes "1.25M" and
+                    ' "512.00KiB/s" becomes "512.00K". Rates in other units or with more than three
+                    ' integer digits do not match, and the last shown rate stays.
+                    If RX.Success Then ProgressInfo.Rate = RX.Value.Substring(0, RX.Value.Length - 4)
+                    RX = RX_ETA.Match(outLine.Data)
+                    ' Keeps the time text only, for example "00:05" from "ETA 00:05".
+                    If RX.Success Then ProgressInfo.ETA = RX.Value.Replace("ETA", String.Empty).Trim
+                    If DLP_DOWNLOAD IsNot Nothing Then DLP_DOWNLOAD.ReportProgress(ProgressInfo.Percentage)
+                Else
+                    ' Only lines without a percentage are logged, so the log holds no progress lines.
+                    DownloaderLog.AppendLine($"{outLine.Data}")
+                End If
             End If
-        End If
+        End SyncLock
     End Sub
     Private Sub DLP_DOWNLOAD_ProgressChanged(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles DLP_DOWNLOAD.ProgressChanged
         ' Reads the stage when the report is handled, which can be later than the line that raised

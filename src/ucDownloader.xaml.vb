@@ -329,8 +329,10 @@ Public Class ucDownloader
             Process.StartInfo.StandardOutputEncoding = UTF8
             Process.StartInfo.StandardErrorEncoding = UTF8
             Process.Start()
-            ' Standard output is read to the end before WaitForExit, so the child is not left
-            ' blocked on a full output pipe while this thread waits.
+            ' Standard error is read in the background while standard output is read to the end
+            ' before WaitForExit, so the child is not left blocked on a full pipe while this
+            ' thread waits.
+            Dim ErrorText As Task(Of String) = Process.StandardError.ReadToEndAsync
             e.Result = Process.StandardOutput.ReadToEnd
             Process.WaitForExit()
             ' Shared with the completed handler, which reads it after the worker ends. The
@@ -339,7 +341,7 @@ Public Class ucDownloader
             ' On a non-zero exit code, the result is replaced with yt-dlp's error text, which the
             ' completed handler shows instead of parsing it.
             If DownloaderError Then
-                e.Result = Process.StandardError.ReadToEnd
+                e.Result = ErrorText.Result
             End If
         End Using
     End Sub
@@ -649,6 +651,9 @@ Public Class ucDownloader
                 Thread.Sleep(200)
             Loop
 
+            ' Waits until both output readers have handled their last lines, so none are lost.
+            Process.WaitForExit()
+
             RemoveHandler Process.OutputDataReceived, AddressOf procDataReceived
             RemoveHandler Process.ErrorDataReceived, AddressOf procDataReceived
 
@@ -661,87 +666,91 @@ Public Class ucDownloader
 #Disable Warning CA1822
 
     Private Sub procDataReceived(sendingProcess As Object, outLine As DataReceivedEventArgs)
+        ' The output and error readers call this on separate threads, so one line is handled at a
+        ' time under the log's lock.
+        SyncLock DownloaderLog
 
-        If String.IsNullOrEmpty(outLine.Data) = False Then
-            ' These two messages are dropped before parsing, so they never reach the log or the
-            ' section logic.
-            If outLine.Data.StartsWith("Deleting original file") = True Then Exit Sub
-            If outLine.Data.StartsWith($"[info] Writing video subtitles") = True Then Exit Sub
+            If String.IsNullOrEmpty(outLine.Data) = False Then
+                ' These two messages are dropped before parsing, so they never reach the log or the
+                ' section logic.
+                If outLine.Data.StartsWith("Deleting original file") = True Then Exit Sub
+                If outLine.Data.StartsWith($"[info] Writing video subtitles") = True Then Exit Sub
 
-            ' A line holding a percentage is treated as progress and is never logged. Only other
-            ' lines reach DownloaderLog and the section logic.
-            RX = RX_PERCENT.Match(outLine.Data)
-            If RX.Success Then
-                ' After the % is removed, "45.3" gives 45.3, and CInt rounds it to 45. The result
-                ' is clamped to 0..100 for ReportProgress.
-                ProgressInfo.Percentage = CInt(Val(RX.Value.Replace("%", String.Empty)))
-                If ProgressInfo.Percentage < 0 Then ProgressInfo.Percentage = 0
-                If ProgressInfo.Percentage > 100 Then ProgressInfo.Percentage = 100
-
-                RX = RX_RATE.Match(outLine.Data)
+                ' A line holding a percentage is treated as progress and is never logged. Only other
+                ' lines reach DownloaderLog and the section logic.
+                RX = RX_PERCENT.Match(outLine.Data)
                 If RX.Success Then
-                    ' Drops the last four characters, "iB/s", so "1.23MiB/s" shows as "1.23M" and
-                    ' "512.00KiB/s" as "512.00K". Other units do not match, and the previous rate
-                    ' stays shown.
-                    ProgressInfo.Rate = RX.Value.Substring(0, RX.Value.Length - 4)
-                End If
+                    ' After the % is removed, "45.3" gives 45.3, and CInt rounds it to 45. The result
+                    ' is clamped to 0..100 for ReportProgress.
+                    ProgressInfo.Percentage = CInt(Val(RX.Value.Replace("%", String.Empty)))
+                    If ProgressInfo.Percentage < 0 Then ProgressInfo.Percentage = 0
+                    If ProgressInfo.Percentage > 100 Then ProgressInfo.Percentage = 100
 
-                RX = RX_ETA.Match(outLine.Data)
-                If RX.Success Then
-                    ' "ETA 01:23" becomes "01:23", and "ETA 1:02:03" becomes "1:02:03".
-                    ProgressInfo.ETA = RX.Value.Replace("ETA", String.Empty).Trim()
-                End If
+                    RX = RX_RATE.Match(outLine.Data)
+                    If RX.Success Then
+                        ' Drops the last four characters, "iB/s", so "1.23MiB/s" shows as "1.23M" and
+                        ' "512.00KiB/s" as "512.00K". Other units do not match, and the previous rate
+                        ' stays shown.
+                        ProgressInfo.Rate = RX.Value.Substring(0, RX.Value.Length - 4)
+                    End If
 
-                If UTD_DOWNLOAD IsNot Nothing Then
-                    UTD_DOWNLOAD.ReportProgress(ProgressInfo.Percentage)
-                End If
+                    RX = RX_ETA.Match(outLine.Data)
+                    If RX.Success Then
+                        ' "ETA 01:23" becomes "01:23", and "ETA 1:02:03" becomes "1:02:03".
+                        ProgressInfo.ETA = RX.Value.Replace("ETA", String.Empty).Trim()
+                    End If
 
-            Else ' This is a message, not a percentage change progress.
+                    If UTD_DOWNLOAD IsNot Nothing Then
+                        UTD_DOWNLOAD.ReportProgress(ProgressInfo.Percentage)
+                    End If
 
-                DownloaderLog.AppendLine($"{outLine.Data}")
+                Else ' This is a message, not a percentage change progress.
 
-                If outLine.Data.StartsWith($"[Merger]") Then
-                    DownloadingSection = DownloadingSections.Merge
-                    ' Forces a progress event so ProgressChanged runs its Merge branch even if no
-                    ' percentage line follows.
-                    UTD_DOWNLOAD.ReportProgress(100)
-                ElseIf outLine.Data.StartsWith($"[download] Destination:") Then
+                    DownloaderLog.AppendLine($"{outLine.Data}")
 
-                    ' Flow says we go video -> audio -> merge. But when audio only used then audio can be processed first...
-                    Select Case DownloaderFormatOriginal
+                    If outLine.Data.StartsWith($"[Merger]") Then
+                        DownloadingSection = DownloadingSections.Merge
+                        ' Forces a progress event so ProgressChanged runs its Merge branch even if no
+                        ' percentage line follows.
+                        UTD_DOWNLOAD.ReportProgress(100)
+                    ElseIf outLine.Data.StartsWith($"[download] Destination:") Then
 
-                        ' Each "[download] Destination:" line moves one step. An audio-only run is
-                        ' expected to write one file: the first line means Audio, and a second one
-                        ' means Finish.
-                        Case DownloadFormats.AUDIO
+                        ' Flow says we go video -> audio -> merge. But when audio only used then audio can be processed first...
+                        Select Case DownloaderFormatOriginal
 
-                            Select Case DownloadingSection
-                                Case DownloadingSections.Start
-                                    DownloadingSection = DownloadingSections.Audio
-                                Case DownloadingSections.Audio
-                                    DownloadingSection = DownloadingSections.Finish ' Downloading finished!
-                                Case Else
-                                    ' Do nothing...
-                            End Select
+                            ' Each "[download] Destination:" line moves one step. An audio-only run is
+                            ' expected to write one file: the first line means Audio, and a second one
+                            ' means Finish.
+                            Case DownloadFormats.AUDIO
 
-                        Case Else
-                            ' Video runs go Start, Video, Audio, Merge on successive destination
-                            ' lines. States from Merge on are not changed here.
-                            Select Case DownloadingSection
-                                Case DownloadingSections.Start
-                                    DownloadingSection = DownloadingSections.Video
-                                Case DownloadingSections.Video
-                                    DownloadingSection = DownloadingSections.Audio
-                                Case DownloadingSections.Audio
-                                    DownloadingSection = DownloadingSections.Merge
-                                Case Else
-                                    ' Do nothing...
-                            End Select
-                    End Select
+                                Select Case DownloadingSection
+                                    Case DownloadingSections.Start
+                                        DownloadingSection = DownloadingSections.Audio
+                                    Case DownloadingSections.Audio
+                                        DownloadingSection = DownloadingSections.Finish ' Downloading finished!
+                                    Case Else
+                                        ' Do nothing...
+                                End Select
+
+                            Case Else
+                                ' Video runs go Start, Video, Audio, Merge on successive destination
+                                ' lines. States from Merge on are not changed here.
+                                Select Case DownloadingSection
+                                    Case DownloadingSections.Start
+                                        DownloadingSection = DownloadingSections.Video
+                                    Case DownloadingSections.Video
+                                        DownloadingSection = DownloadingSections.Audio
+                                    Case DownloadingSections.Audio
+                                        DownloadingSection = DownloadingSections.Merge
+                                    Case Else
+                                        ' Do nothing...
+                                End Select
+                        End Select
+                    End If
                 End If
             End If
-        End If
 
+        End SyncLock
     End Sub
 #Enable Warning CA1822
 
