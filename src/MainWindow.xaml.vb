@@ -85,7 +85,7 @@ Public Class MainWindow
         Dim rc As Integer = 0
         ' Row and column pairs, one pair per slot, read at rc and rc + 1. Rows 1 and 3 and column
         ' 1 are the 8-pixel gaps. Twelve entries cover six slots, so more slots need more pairs.
-        Dim icol() As Integer = {0, 0, 0, 2, 2, 0, 2, 2, 4, 0, 4, 2}
+        Dim slotCells() As Integer = {0, 0, 0, 2, 2, 0, 2, 2, 4, 0, 4, 2}
 
         For i As Integer = 0 To Downloader.Length - 1
 
@@ -143,8 +143,8 @@ Public Class MainWindow
             Downloader(i).DownloaderError = False
             Downloader(i).LinkLoaded = False
 
-            Grid.SetRow(Downloader(i), icol(rc))
-            Grid.SetColumn(Downloader(i), icol(rc + 1))
+            Grid.SetRow(Downloader(i), slotCells(rc))
+            Grid.SetColumn(Downloader(i), slotCells(rc + 1))
             GRID_BODY.Children.Add(Downloader(i))
 
             ' Moves on to the next row and column pair.
@@ -233,8 +233,6 @@ Public Class MainWindow
         If Not My.Settings.DownloadMP4.Contains(",") Then My.Settings.DownloadMP4 = DefaultDownloadMP4
 
         Dim mp4 = My.Settings.DownloadMP4.Split(",")
-
-        mp4 = My.Settings.DownloadMP4.Split(",")
         For i As Integer = 0 To mp4.Length - 1 : SettingsDownloadMP4(i) = CBool(mp4(i)) : Next
 
         ' Saves any defaults written above so the next start reads them.
