@@ -12,7 +12,7 @@ Public Class UC_Downloader
     ''' Only these three JSON properties are read. The rest of the -J output is ignored when
     ''' deserialising.
     ''' </summary>
-    Private Class JC
+    Private Class VideoInfo
         <JsonPropertyName("title")>
         Public Property Title As String
         <JsonPropertyName("thumbnail")>
@@ -290,16 +290,16 @@ Public Class UC_Downloader
         DownloaderLog.Append(e.Result.ToString.AsSpan(0, e.Result.ToString.IndexOf("{")))
         Try
             ' Any exception in this block lands in the Catch and is shown as a JSON error. This
-            ' includes a JSON "null", which leaves JC as Nothing and fails on the next property
+            ' includes a JSON "null", which leaves Info as Nothing and fails on the next property
             ' read.
-            Dim JC As JC = JsonSerializer.Deserialize(Of JC)(e.Result.ToString.Substring(e.Result.ToString.IndexOf("{")))
+            Dim Info As VideoInfo = JsonSerializer.Deserialize(Of VideoInfo)(e.Result.ToString.Substring(e.Result.ToString.IndexOf("{")))
             Title = String.Empty
             ThumbNail = String.Empty
             Is_live = False
-            If Not String.IsNullOrEmpty(JC.Title) Then Title = JC.Title
-            If Not String.IsNullOrEmpty(JC.Thumbnail) Then ThumbNail = JC.Thumbnail
+            If Not String.IsNullOrEmpty(Info.Title) Then Title = Info.Title
+            If Not String.IsNullOrEmpty(Info.Thumbnail) Then ThumbNail = Info.Thumbnail
             ' A missing or null is_live counts as not live.
-            If JC.Is_live.HasValue Then Is_live = JC.Is_live.Value
+            If Info.Is_live.HasValue Then Is_live = Info.Is_live.Value
             If (Is_live) = True Then
                 COMMAND_LOG_LED.Background = Brushes.Crimson
                 Dim alert = New Window_Message() With {.Owner = Window.GetWindow(Application.Current.MainWindow)}
@@ -314,12 +314,12 @@ Public Class UC_Downloader
                     Me.DLP_SCAN = Nothing
                 End If
                 FEEDBACK_MESSAGE.Text = String.Format("{0}", "Unsuccessful! Please try again.")
-                If JC IsNot Nothing Then
-                    JC = Nothing
+                If Info IsNot Nothing Then
+                    Info = Nothing
                 End If
                 Exit Sub
             End If
-            If JC IsNot Nothing Then JC = Nothing
+            If Info IsNot Nothing Then Info = Nothing
         Catch ex As Exception
             COMMAND_LOG_LED.Background = Brushes.Crimson
             Dim alert = New Window_Message() With {.Owner = Window.GetWindow(Application.Current.MainWindow)}
