@@ -313,9 +313,7 @@ Public Class ucDownloader
 
     Private Sub UTD_SCAN_DoWork(sender As Object, e As DoWorkEventArgs) Handles UTD_SCAN.DoWork
         ' WORKER THREAD: Do work here.     
-        Dim Process = New Process()
-
-        Using Process
+        Using Process As New Process()
             Process.StartInfo.WorkingDirectory = Forms.Application.StartupPath
             Process.StartInfo.FileName = $"bin{Path.DirectorySeparatorChar}yt-dlp.exe"
             ' Double quotes in the URL become %22 so the URL cannot end the quoted argument early.
@@ -548,9 +546,7 @@ Public Class ucDownloader
 
     Private Sub UTD_DOWNLOAD_DoWork(sender As Object, e As DoWorkEventArgs) Handles UTD_DOWNLOAD.DoWork
         ' WORKER THREAD: Do work here.   
-        Dim Process = New Process()
-
-        Using Process
+        Using Process As New Process()
             Process.StartInfo.WorkingDirectory = Forms.Application.StartupPath
             Process.StartInfo.FileName = $"bin{Path.DirectorySeparatorChar}yt-dlp.exe"
 
@@ -634,7 +630,7 @@ Public Class ucDownloader
                     ' the console freed afterwards, so the order of these calls matters.
                     If CTRL.AttachConsole(CUInt(Process.Id)) Then
                         CTRL.SetConsoleCtrlHandler(Nothing, True)
-                        If CTRL.GenerateConsoleCtrlEvent(CUInt(0), CUInt(0)) Then
+                        If CTRL.GenerateConsoleCtrlEvent(CTRL.CTRL_C_EVENT, 0) Then
                             Process.WaitForExit()
                         Else
                             Process.Kill()
